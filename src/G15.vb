@@ -486,5 +486,10 @@ Public Class G15
         RaiseEvent Configure()
     End Sub
 
+    ' Splash is not the default value: G15.New calls DrawSpedV before any view is drawn.
+    Private Enum ViewState
+        Splash = 1
+        Task
+    End Enum
 
 End Class

@@ -153,7 +153,7 @@ Module StartUp
         damagebefore = Math.Round(cim.Damage, 1)
 
         cim.RefreshData(changed)
-        If cim.DrivState = ConvoyInfoDriveState.Failure Then
+        If cim.DrivState = ConvoyInfoDriveState.Failure Or cim.DrivState = ConvoyInfoDriveState.OMSI Then
             If Not g15Display Is Nothing Then
                 g15Display.DrawTask(Nothing, cim)
             End If
