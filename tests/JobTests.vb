@@ -27,9 +27,10 @@ Public Class JobTests
     <Fact>
     Public Sub FirstStartAsksForTheApiKeyAndSavesIt()
         Dim home = Directory.CreateDirectory(Path.GetTempFileName() & ".home").FullName
+        Dim settings = Path.Combine(home, "SpedV", "Settings.json")
         Using app = Notificator.Start(home)
             Notificator.AnswerKeyPrompt("demo-key")
-            RunningProgram.Eventually(Function() File.Exists(Path.Combine(home, "SpedV", "Settings.json")) AndAlso File.ReadAllText(Path.Combine(home, "SpedV", "Settings.json")).Contains("""notificator.apikey"": ""demo-key"""))
+            RunningProgram.Eventually(Function() File.Exists(settings) AndAlso File.ReadAllText(settings).Contains("""notificator.apikey"": ""demo-key"""))
             app.Kill()
         End Using
     End Sub
@@ -135,7 +136,7 @@ Public Class JobTests
         Assert.Equal({"Fähre benutzt. - 1 EUR - Wort Wort ", "Wort Wort Wort Wort Wort Wort Wort ", "Wort Wort Wort Wort Wort Wort Wort Wort Wort Wort Wort "},
                      {program.LcdControl("msgboxText1").Text, program.LcdControl("msgboxText2").Text, program.LcdControl("msgboxText3").Text})
         program.PressKey("Back")
-        Assert.False(program.Lcd.GetType().GetField("msgboxOpen", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(program.Lcd))
+        Assert.False(RunningProgram.Hidden(GetType(G15), "msgboxOpen", program.Lcd))
 
         program.PressKey("Down")
         Try

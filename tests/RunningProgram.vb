@@ -48,19 +48,24 @@ Public Class RunningProgram
 
     Public ReadOnly Property Lcd As G15
         Get
-            Return GetType(StartUp).GetField("_g15Display", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+            Return Hidden(GetType(StartUp), "_g15Display")
         End Get
     End Property
 
     Public ReadOnly Property Tray As NotifyIcon
         Get
-            Return GetType(StartUp).GetField("ni", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+            Return Hidden(GetType(StartUp), "ni")
         End Get
     End Property
 
+    ''' <summary>A private field of the program's code; instance is Nothing for a module's.</summary>
+    Public Shared Function Hidden(owner As Type, name As String, Optional instance As Object = Nothing) As Object
+        Return owner.GetField(name, BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.Instance).GetValue(instance)
+    End Function
+
     ''' <summary>A private control of the G15 view, such as "msgboxTitle".</summary>
     Public Function LcdControl(name As String) As LCDLabel
-        Return GetType(G15).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Lcd)
+        Return Hidden(GetType(G15), name, Lcd)
     End Function
 
     Public Shared Function Texts(view As List(Of LCDControl)) As String()
@@ -109,6 +114,6 @@ Public Class RunningProgram
         ' The tray icon's finalizer fails once the UI thread is gone, and StartUp's clock thread would
         ' keep the test run alive.
         Ui(AddressOf Tray.Dispose)
-        CType(GetType(StartUp).GetField("timethread", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Threading.Thread).IsBackground = True
+        CType(Hidden(GetType(StartUp), "timethread"), Threading.Thread).IsBackground = True
     End Sub
 End Class

@@ -82,10 +82,11 @@ Namespace ServerCommunication
                 Raise(Sub() OnEvent(message("event").ToString(), message("args")))
                 Return
             End If
+            Dim id = message("id").ToObject(Of Integer)()
             Dim waiting As (Line As String, Answer As TaskCompletionSource(Of JToken)) = Nothing
             SyncLock pending
-                If Not pending.TryGetValue(message("id").ToObject(Of Integer)(), waiting) Then Return
-                pending.Remove(message("id").ToObject(Of Integer)())
+                If Not pending.TryGetValue(id, waiting) Then Return
+                pending.Remove(id)
             End SyncLock
             waiting.Answer.SetResult(message("result"))
         End Sub

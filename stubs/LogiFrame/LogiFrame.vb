@@ -117,17 +117,19 @@ Public Class LCDApp
         Dim keys As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True}
         For Each key In {Button.Back, Button.Down}
             Dim pressed = key
-            keys.Controls.Add(New Windows.Forms.Button With {.Text = key.ToString()})
-            AddHandler keys.Controls(keys.Controls.Count - 1).Click, Sub() RaiseEvent ButtonPress(Me, New ButtonEventArgs With {.Button = pressed})
+            AddKey(keys, key.ToString(), Sub() RaiseEvent ButtonPress(Me, New ButtonEventArgs With {.Button = pressed}))
         Next
-        If allowConfiguration Then
-            keys.Controls.Add(New Windows.Forms.Button With {.Text = "Configure"})
-            AddHandler keys.Controls(keys.Controls.Count - 1).Click, Sub() RaiseEvent Configure(Me, EventArgs.Empty)
-        End If
+        If allowConfiguration Then AddKey(keys, "Configure", Sub() RaiseEvent Configure(Me, EventArgs.Empty))
         window.Controls.Add(screen)
         window.Controls.Add(keys)
         window.ClientSize = New Size(screen.Width, screen.Height + keys.PreferredSize.Height)
         frameTimer.Start()
+    End Sub
+
+    Private Shared Sub AddKey(keys As FlowLayoutPanel, text As String, pressed As Action)
+        Dim key As New Windows.Forms.Button With {.Text = text}
+        AddHandler key.Click, Sub() pressed()
+        keys.Controls.Add(key)
     End Sub
 
     Public Sub PushToForeground()
