@@ -32,6 +32,7 @@ Public Class G15
     Private msgboxText1 As LCDLabel
     Private msgboxText2 As LCDLabel
     Private msgboxText3 As LCDLabel
+    Private WithEvents msgboxTimer As New Timer With {.Interval = 30000}
 
     Sub New(name As String)
         App = New LCDApp(name, True, True, True)
@@ -110,13 +111,14 @@ Public Class G15
 #Region "Public Draw-Help-Methods"
 
     ''' <summary>
-    ''' The views are set to Nothing so that later Draw calls rebuild their controls rather than
-    ''' update removed ones.
+    ''' The views and the view state are set to Nothing so that later Draw calls, DrawSpedV too,
+    ''' rebuild their controls rather than update removed ones.
     ''' </summary>
     Public Sub Clear()
         coll_time = Nothing
         coll_task = Nothing
         coll_live = Nothing
+        ActView = Nothing
 
         App.Controls.Clear()
     End Sub
@@ -430,14 +432,14 @@ Public Class G15
 
         App.PushToForeground()
 
-        ' The timer runs on its own thread and only checks msgboxOpen after 30 seconds. A box
-        ' closed earlier with Back is therefore not closed a second time.
-        Dim thr As New Threading.Thread(AddressOf Autoclose)
-        thr.Start()
+        ' The timer starts again with each box, so every box gets its own 30 seconds, and it ticks
+        ' on the UI thread that draws the boxes. A box closed earlier with Back is not closed again.
+        msgboxTimer.Stop()
+        msgboxTimer.Start()
     End Sub
 
-    Private Sub Autoclose()
-        Threading.Thread.Sleep(30000)
+    Private Sub Autoclose() Handles msgboxTimer.Tick
+        msgboxTimer.Stop()
         If msgboxOpen Then
             CloseMsgBox()
         End If

@@ -211,10 +211,12 @@ Module StartUp
     Private Sub Conn_KickedFromServer(reason As String) Handles conn.KickedFromServer
         openNotification("Vom Server gekickt", reason)
         If Not AppDomain.CurrentDomain.BaseDirectory.Contains("Debug") Then
-            If (Checking.UpdateAvailable(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "SpedV"), "https://updates.example/Updates/SpedV/Client/")) Then
+            'Alpha Client oder normaler Client, wie beim Start
+            Dim channel As String = If(My.Computer.FileSystem.FileExists(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "SpedV", "alpha.ini")), "Alpha", "Client")
+            If (Checking.UpdateAvailable(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "SpedV"), "https://updates.example/Updates/SpedV/" & channel & "/")) Then
                 If My.Computer.FileSystem.FileExists(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "SpedV", "Launcher.exe")) Then My.Computer.FileSystem.DeleteFile(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "SpedV", "Launcher.exe"))
-                My.Computer.Network.DownloadFile("https://updates.example/Updates/SpedV/Client/Launcher.exe", IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "SpedV", "Launcher.exe"))
-                Process.Start(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "SpedV", "Launcher.exe"), "https://updates.example/Updates/SpedV/Client/")
+                My.Computer.Network.DownloadFile("https://updates.example/Updates/SpedV/" & channel & "/Launcher.exe", IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "SpedV", "Launcher.exe"))
+                Process.Start(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "SpedV", "Launcher.exe"), "https://updates.example/Updates/SpedV/" & channel & "/")
                 End
             End If
         End If
@@ -230,6 +232,7 @@ Module StartUp
         Catch
         End Try
 
+        If Not conn Is Nothing Then conn.ExitConnection()
         conn = New APIConnection(Settings.GetValue(Of String)("server.ip", "server.example"), Settings.GetValue(Of String)("notificator.apikey", ""), zerti, Settings.GetValue(Of Integer)("server.apiport", 45349))
 
         If Not g15Display Is Nothing Then g15Display.DrawSpedV("Verbinde zum Server ...")
@@ -241,6 +244,7 @@ Module StartUp
 
         If logined = LoginKeyAnswer.InvalidKey Then
             SetAPIKey()
+            Exit Sub
         End If
 
         ShowUserData()

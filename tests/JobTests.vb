@@ -15,6 +15,10 @@ Public Class JobTests
         Return program.LcdControl("msgboxTitle")?.Text
     End Function
 
+    Private Function MessageBoxOpen() As Boolean
+        Return RunningProgram.Hidden(GetType(G15), "msgboxOpen", program.Lcd)
+    End Function
+
     <Fact>
     Public Sub StartPutsUpTheTrayIconChecksForUpdatesLogsInAndShowsUserAndTask()
         Assert.Equal("SpedV Notificator", program.Tray.Text)
@@ -41,6 +45,22 @@ Public Class JobTests
             Notificator.AnswerKeyPrompt("")
             Assert.True(app.WaitForExit(15000))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnInvalidApiKeyAsksAgainAndTheDataIsFetchedOnceAfterTheLogin()
+        Dim home = Directory.CreateDirectory(Path.GetTempFileName() & ".home").FullName
+        Directory.CreateDirectory(Path.Combine(home, "SpedV"))
+        File.WriteAllText(Path.Combine(home, "SpedV", "Settings.json"), "{""server.ip"": ""127.0.0.1"", ""server.apiport"": 45350, ""notificator.apikey"": ""wrong-key""}")
+        Dim since = program.Requests().Length
+        Using app = Notificator.Start(home)
+            Notificator.AnswerKeyPrompt("demo-key")
+            RunningProgram.Eventually(Function() program.Requests(since).Any(Function(line) line.Contains("""convinfo""")))
+            app.Kill()
+        End Using
+        ' A connection numbers its requests: login 1, then acttask 2, whoami 3, convinfo 4. A second
+        ' fetch of the user data on it would send acttask as 3.
+        Assert.DoesNotContain("<- {""cmd"":""acttask"",""id"":3}", program.Requests(since))
     End Sub
 
     <Fact>
@@ -117,6 +137,14 @@ Public Class JobTests
     <Fact>
     Public Sub LostConnectionShowsOnTheSplashUntilReconnected()
         Try
+            ' Clear leaves no view, so the splash is drawn again even where it was the view before.
+            program.Ui(Sub()
+                           program.Lcd.DrawSpedV("Melde an ...")
+                           program.Lcd.Clear()
+                           program.Lcd.DrawSpedV("Rufe Daten ab ...")
+                       End Sub)
+            Assert.Contains(program.LcdControl("marq_splash_stat"), CType(RunningProgram.Hidden(GetType(G15), "_App", program.Lcd), LCDApp).Controls)
+
             program.Send("drop")
             RunningProgram.Eventually(Function() program.LcdControl("marq_splash_stat")?.Text = "Verbindung unterbrochen.")
             RunningProgram.Eventually(Function() program.LcdControl("marq_splash_stat").Text = "Verbindung wird wiederhergestellt...")
@@ -133,10 +161,18 @@ Public Class JobTests
 
         program.Send("ferry A;B;1;EUR;" & String.Join(" ", Enumerable.Repeat("Wort", 20)))
         RunningProgram.Eventually(Function() Title() = "A -> B")
+        Dim firstOpened = Date.Now
         Assert.Equal({"Fähre benutzt. - 1 EUR - Wort Wort ", "Wort Wort Wort Wort Wort Wort Wort ", "Wort Wort Wort Wort Wort Wort Wort Wort Wort Wort Wort "},
                      {program.LcdControl("msgboxText1").Text, program.LcdControl("msgboxText2").Text, program.LcdControl("msgboxText3").Text})
         program.PressKey("Back")
-        Assert.False(RunningProgram.Hidden(GetType(G15), "msgboxOpen", program.Lcd))
+        Assert.False(MessageBoxOpen())
+        ' A box opened after that keeps its own 30 s: the first box's timer does not close it.
+        Threading.Thread.Sleep(3000)
+        program.Send("ferry C;D;1;EUR;Fähre")
+        RunningProgram.Eventually(Function() Title() = "C -> D")
+        Threading.Thread.Sleep(firstOpened.AddSeconds(31) - Date.Now)
+        Assert.True(MessageBoxOpen())
+        RunningProgram.Eventually(Function() Not MessageBoxOpen(), 5)
 
         program.PressKey("Down")
         Try

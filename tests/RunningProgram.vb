@@ -96,8 +96,13 @@ Public Class RunningProgram
     End Sub
 
     Public Function Logins() As Integer
+        Return Requests().Count(Function(line) line.Contains("""login"""))
+    End Function
+
+    ''' <summary>The requests that the server got, after the first since of them.</summary>
+    Public Function Requests(Optional since As Integer = 0) As String()
         SyncLock ServerLines
-            Return ServerLines.Where(Function(line) line IsNot Nothing AndAlso line.Contains("""login""")).Count()
+            Return ServerLines.Where(Function(line) line IsNot Nothing AndAlso line.StartsWith("<- ")).Skip(since).ToArray()
         End SyncLock
     End Function
 
