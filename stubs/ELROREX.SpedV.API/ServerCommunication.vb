@@ -55,7 +55,7 @@ Namespace ServerCommunication
                     SyncLock pending
                         writer = New IO.StreamWriter(link.GetStream()) With {.AutoFlush = True}
                         If loginLine IsNot Nothing Then writer.WriteLine(loginLine)
-                        For Each waiting In pending.Values
+                        For Each waiting In pending.Values.Where(Function(w) w.Line <> loginLine)
                             writer.WriteLine(waiting.Line)
                         Next
                     End SyncLock
