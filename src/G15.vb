@@ -60,14 +60,14 @@ Public Class G15
         App.Controls.Add(ret)
         Return ret
     End Function
-    Private Function DrawProgressBar(size As Size, location As Point, value As Integer, Optional max As Integer = 100, Optional dirction As ProgressBarDirection = ProgressBarDirection.RightToLeft, Optional style As BorderStyle = BorderStyle.SingleBlackBorder) As LCDProgressBar
+    Private Function DrawProgressBar(size As Size, location As Point, value As Integer, Optional max As Integer = 100, Optional direction As ProgressBarDirection = ProgressBarDirection.RightToLeft, Optional style As BorderStyle = BorderStyle.SingleBlackBorder) As LCDProgressBar
         If size.Width < 0 Then
             size.Width = LCDApp.DefaultSize.Width + size.Width
         End If
         If size.Height < 0 Then
             size.Height = LCDApp.DefaultSize.Height + size.Height
         End If
-        Dim ret As New LCDProgressBar With {.Maximum = max, .Value = value, .Direction = dirction, .Style = style, .Size = size, .Location = location}
+        Dim ret As New LCDProgressBar With {.Maximum = max, .Value = value, .Direction = direction, .Style = style, .Size = size, .Location = location}
 
         App.Controls.Add(ret)
         Return ret
@@ -152,10 +152,10 @@ Public Class G15
         If coll Is Nothing Then
             Return
         End If
-        Dim allImages = App.Controls.ToArray
+        Dim allControls = App.Controls.ToArray
         App.Controls.Clear()
 
-        For Each ctrl In allImages
+        For Each ctrl In allControls
             If coll.Contains(ctrl) Then
 
 
@@ -457,10 +457,10 @@ Public Class G15
     Public Sub CloseMsgBox()
         ' Like UnshowCollection, but it drops the message box controls by identity. If no box is
         ' open, nothing matches and the other controls stay in place.
-        Dim allImages = App.Controls.ToArray
+        Dim allControls = App.Controls.ToArray
         App.Controls.Clear()
 
-        For Each ctrl In allImages
+        For Each ctrl In allControls
             If ctrl Is msgBoxImg Or
                  ctrl Is msgboxTitle Or
                  ctrl Is msgboxText1 Or
