@@ -9,7 +9,7 @@ Public Class G15
     Dim marq_splash_stat As LCDMarquee = Nothing
 
     '###Task View###
-    Public marq_time As LCDLabel = Nothing
+    Public lbl_time As LCDLabel = Nothing
     Public coll_time As List(Of LCDControl) = Nothing
 
     Private marq_task_dest As LCDMarquee = Nothing
@@ -18,8 +18,8 @@ Public Class G15
     Private marq_task_weight As LCDMarquee = Nothing
     Public coll_task As List(Of LCDControl) = Nothing
 
-    Private marq_live_velocity As LCDLabel = Nothing
-    Private marq_live_dist As LCDLabel = Nothing
+    Private lbl_live_velocity As LCDLabel = Nothing
+    Private lbl_live_dist As LCDLabel = Nothing
     Private marq_live_truck As LCDMarquee = Nothing
     Private pb_live_progress As LCDProgressBar = Nothing
     Public coll_live As List(Of LCDControl) = Nothing
@@ -180,10 +180,10 @@ Public Class G15
                 DrawMarquee(PixelFonts.Small, user.FormatName, New Size(-76, 8), New Point(76, 0))
             }
 
-            ' marq_time is public and created once, so callers can refresh the clock text. The
+            ' lbl_time is public and created once, so callers can refresh the clock text. The
             ' user name is not refreshed on later calls.
-            marq_time = DrawLabel(PixelFonts.Small, Now.ToShortDateString & " " & Now.ToLongTimeString, New Size(-76, 8), New Point(76, 9))
-            coll_time.Add(marq_time)
+            lbl_time = DrawLabel(PixelFonts.Small, Now.ToShortDateString & " " & Now.ToLongTimeString, New Size(-76, 8), New Point(76, 9))
+            coll_time.Add(lbl_time)
 
             coll_time.Add(DrawLine(New Point(75, 0), New Point(75, 17)))
             coll_time.Add(DrawLine(New Point(75, 8), New Point(LCDApp.DefaultSize.Width, 8)))
@@ -349,15 +349,15 @@ Public Class G15
                 coll_live = New List(Of LCDControl)
 
 
-                marq_live_dist = DrawLabel(PixelFonts.Small, dist, New Size(41, 8), New Point(76, 19))
-                marq_live_velocity = DrawLabel(PixelFonts.Small, velocity, New Size(-117, 8), New Point(117, 19))
+                lbl_live_dist = DrawLabel(PixelFonts.Small, dist, New Size(41, 8), New Point(76, 19))
+                lbl_live_velocity = DrawLabel(PixelFonts.Small, velocity, New Size(-117, 8), New Point(117, 19))
                 marq_live_truck = DrawMarquee(PixelFonts.Small, nearby, New Size(-76, 8), New Point(76, 27))
                 ' Full width, with a height of -36, fills from y 36 to the bottom edge.
                 ' cim.Progress is read against a maximum of 100.
                 pb_live_progress = DrawProgressBar(New Size(LCDApp.DefaultSize.Width, -36), New Point(0, 36), cim.Progress, 100, ProgressBarDirection.RightToLeft, BorderStyle.None)
 
-                coll_live.Add(marq_live_dist)
-                coll_live.Add(marq_live_velocity)
+                coll_live.Add(lbl_live_dist)
+                coll_live.Add(lbl_live_velocity)
                 coll_live.Add(marq_live_truck)
                 coll_live.Add(pb_live_progress)
 
@@ -366,8 +366,8 @@ Public Class G15
                 coll_live.Add(DrawLine(New Point(75, 36), New Point(LCDApp.DefaultSize.Width, 36)))
             Else
 
-                marq_live_velocity.Text = velocity
-                marq_live_dist.Text = dist
+                lbl_live_velocity.Text = velocity
+                lbl_live_dist.Text = dist
                 marq_live_truck.Text = nearby
                 pb_live_progress.Value = cim.Progress
             End If

@@ -23,8 +23,8 @@ Module StartUp
 
     Private Sub Thread_time()
         While True
-            If Not g15Display.marq_time Is Nothing Then
-                g15Display.marq_time.Text = Now.ToShortDateString & " " & Now.ToLongTimeString
+            If Not g15Display.lbl_time Is Nothing Then
+                g15Display.lbl_time.Text = Now.ToShortDateString & " " & Now.ToLongTimeString
             End If
 
             Threading.Thread.Sleep(1000)
