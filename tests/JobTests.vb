@@ -1,6 +1,6 @@
 Imports ELROREX.SpedV.Notificator
 
-''' <summary>One test a job of the notificator (../shared/PLAN.md), each through the running program.
+''' <summary>One test a job of the notificator, each through the running program.
 ''' A test that changes the server's task, drive state or link puts it back.</summary>
 Public Class JobTests
     Implements IClassFixture(Of RunningProgram)
@@ -156,8 +156,8 @@ Public Class JobTests
 
     <Fact>
     Public Sub LcdClockMessageBoxKeysAndBusView()
-        Dim time = program.Lcd.marq_time.Text
-        RunningProgram.Eventually(Function() program.Lcd.marq_time.Text <> time, 3)
+        Dim time = program.Lcd.lbl_time.Text
+        RunningProgram.Eventually(Function() program.Lcd.lbl_time.Text <> time, 3)
 
         program.Send("ferry A;B;1;EUR;" & String.Join(" ", Enumerable.Repeat("Wort", 20)))
         RunningProgram.Eventually(Function() Title() = "A -> B")
